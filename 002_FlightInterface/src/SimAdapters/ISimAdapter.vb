@@ -8,7 +8,7 @@ Namespace SimAdapters
         Inherits IAsyncDisposable
 
         ''' <summary>
-        ''' Raised with a dataref name and its new value.
+        ''' Raised with the subscription index (as text) that the adapter gave the dataref, and its new value.
         ''' </summary>
         Event DatarefChanged As Action(Of String, Double)
 
