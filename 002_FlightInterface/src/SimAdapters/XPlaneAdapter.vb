@@ -1,4 +1,5 @@
 Imports System.Collections.Concurrent
+Imports System.Net
 Imports System.Net.Sockets
 Imports System.Text
 Imports System.Threading
@@ -16,6 +17,7 @@ Namespace SimAdapters
         Public Event DatarefChanged As Action(Of String, Double) Implements ISimAdapter.DatarefChanged
 
         Private _udp As UdpClient
+        Private _target As IPEndPoint
         Private _cts As CancellationTokenSource
         Private _receiver As Task
         Private _nextIndex As Integer
@@ -27,9 +29,10 @@ Namespace SimAdapters
         Private ReadOnly _probes As New ConcurrentDictionary(Of Integer, TaskCompletionSource(Of Boolean))()
 
         Public Function ConnectAsync(host As String, port As Integer, ct As CancellationToken) As Task Implements ISimAdapter.ConnectAsync
-            Dim udp As New UdpClient()
-            udp.Connect(host, port)
-            _udp = udp
+            ' Socket non connecté : tant qu'X-Plane n'écoute pas, les envois ne lèvent pas d'erreur.
+            Dim address = Dns.GetHostAddresses(host).OrderBy(Function(a) If(a.AddressFamily = AddressFamily.InterNetwork, 0, 1)).First()
+            _target = New IPEndPoint(address, port)
+            _udp = New UdpClient(New IPEndPoint(If(address.AddressFamily = AddressFamily.InterNetwork, IPAddress.Any, IPAddress.IPv6Any), 0))
             _cts = CancellationTokenSource.CreateLinkedTokenSource(ct)
             _receiver = Task.Run(Function() ReceiveLoopAsync(_cts.Token))
             Return Task.CompletedTask
@@ -41,7 +44,7 @@ Namespace SimAdapters
                 Try
                     packet = (Await _udp.ReceiveAsync(ct)).Buffer
                 Catch ex As SocketException
-                    ' Port fermé côté X-Plane (ICMP) : on continue d'écouter.
+                    ' Port fermé côté X-Plane (ICMP, sous Windows) : on continue d'écouter.
                     Continue Do
                 Catch
                     Exit Do
@@ -65,7 +68,7 @@ Namespace SimAdapters
         End Function
 
         Private Sub Send(packet As Byte())
-            _udp.Send(packet, packet.Length)
+            _udp.Send(packet, packet.Length, _target)
         End Sub
 
         ''' <summary>Paquet "XXXX\0" suivi du corps.</summary>
