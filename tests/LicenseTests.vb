@@ -18,7 +18,7 @@ Public Class LicenseTests
         Using foreign = ECDsa.Create(ECCurve.NamedCurves.nistP256)
             Dim key = Sign(New LicenseInfo With {.Id = "1", .MachineCode = "*", .IssuedOn = Date.UtcNow}, foreign)
             Directory.CreateDirectory(FlightConfig.ConfigDir)
-            File.WriteAllText(Path.Combine(FlightConfig.ConfigDir, LicenseManager.KeyFileName), key)
+            File.WriteAllText(Path.Combine(FlightConfig.ConfigDir, "license.key"), key)
             Dim license As New LicenseManager()
             Assert.Equal(LicenseState.Trial, license.State)
             Assert.Equal(license.MachineCode, New LicenseManager().MachineCode)

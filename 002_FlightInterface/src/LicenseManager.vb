@@ -8,7 +8,7 @@ Imports System.Text
 ''' (son MachineCode, ou "*") et qui n'a pas expiré ; Trial sinon.
 ''' </summary>
 Public NotInheritable Class LicenseManager
-    Public Const KeyFileName As String = "license.key"
+    Private Const KeyFileName As String = "license.key"
 
     ''' <summary>
     ''' Aucune clé de signature n'accompagne ces sources : la clé publique reste vide, donc

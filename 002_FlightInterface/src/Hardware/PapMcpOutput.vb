@@ -17,8 +17,8 @@ Namespace Hardware
     ''' </para>
     ''' </summary>
     Public NotInheritable Class PapMcpOutput
-        Public Const AtSolenoidId As Byte = 20
-        Public Const DigitCount As Integer = 24
+        Private Const AtSolenoidId As Byte = 20
+        Private Const DigitCount As Integer = 24
 
         Private Const SegDash As Byte = &H40
         Private Const SegA As Byte = &H77
