@@ -11,16 +11,16 @@ Public Class LiveLinkTests
     End Sub
 
     ''' <summary>Liaison X-Plane vers le socket du test, panneaux virtuels ouverts.</summary>
-    Private Shared Async Function RunLinkAsync(sim As FakeSim, configure As Action(Of FlightConfig), body As Action) As Task
+    Private Shared Async Function RunLinkAsync(sim As FakeSim, configure As Action(Of FlightConfig), body As Action(Of List(Of Byte()))) As Task
         Dim config As New FlightConfig With {.Simulator = "xplane", .Host = "127.0.0.1", .Port = sim.Port}
         configure(config)
         Using devices As New GenericDeviceManager()
             devices.OpenAll()
             Dim link As New LiveLink(config, devices)
             Await link.StartAsync()
-            sim.Receive(200)
+            Dim subscriptions = sim.Receive(300)
             Try
-                body()
+                body(subscriptions)
             Finally
                 link.DisposeAsync().AsTask().Wait()
             End Try
@@ -31,7 +31,7 @@ Public Class LiveLinkTests
     Public Async Function Press_SendsBoundCommand_ReleaseWithoutOnReleaseSendsNothing() As Task
         Using sim As New FakeSim()
             Await RunLinkAsync(sim, Sub(c) c.SetDeviceMapping("BF0F", 5, New ButtonBinding With {.OnPress = Cmd.Lnav}),
-                Sub()
+                Sub(subscriptions)
                     Dim pap = VirtualPanels.Find(WinCtrlIds.PapMcpProductId)
                     pap.SetButton(5, True)
                     Assert.Equal({"laminar/B738/autopilot/lnav_press"}, sim.Commands(400))
@@ -45,7 +45,7 @@ Public Class LiveLinkTests
     Public Async Function HeldButton_Repeats_UntilReleased() As Task
         Using sim As New FakeSim()
             Await RunLinkAsync(sim, Sub(c) c.SetDeviceMapping("BB61", 3, New ButtonBinding With {.OnPress = Cmd.HeadingCw, .AutoRepeat = True, .RepeatDelayMs = 100, .RepeatIntervalMs = 50}),
-                Sub()
+                Sub(subscriptions)
                     Dim pdc = VirtualPanels.Find(WinCtrlIds.PdcLeftProductId)
                     pdc.SetButton(3, True)
                     Assert.True(sim.Commands(800).Count >= 3)
@@ -63,7 +63,7 @@ Public Class LiveLinkTests
                                         c.SetDeviceMapping("BB61", 10, New ButtonBinding With {.OnPress = Cmd.EfisRange10})
                                         c.SetDeviceMapping("BB61", 11, New ButtonBinding With {.OnPress = Cmd.EfisRange40})
                                     End Sub,
-                Sub()
+                Sub(subscriptions)
                     Dim pdc = VirtualPanels.Find(WinCtrlIds.PdcLeftProductId)
                     pdc.SetButton(10, True)
                     pdc.SetButton(10, False)
@@ -82,22 +82,18 @@ Public Class LiveLinkTests
         Dim record As Action(Of VirtualPanel, Byte()) = Sub(p, r) reports.Enqueue(r)
         AddHandler pap.OutputReport, record
         Using sim As New FakeSim()
-            Dim config As New FlightConfig With {.Simulator = "xplane", .Host = "127.0.0.1", .Port = sim.Port}
-            Using devices As New GenericDeviceManager()
-                devices.OpenAll()
-                Dim link As New LiveLink(config, devices)
-                Await link.StartAsync()
-                Dim requests = sim.Receive(300)
-                Dim index = Function(dataref As String) BitConverter.ToInt32(requests.First(Function(p) Text.Encoding.ASCII.GetString(p, 13, dataref.Length) = dataref), 9)
-                While reports.TryDequeue(Nothing)
-                End While
+            Await RunLinkAsync(sim, Sub(c)
+                                    End Sub,
+                Sub(requests)
+                    Dim index = Function(dataref As String) BitConverter.ToInt32(requests.First(Function(p) Text.Encoding.ASCII.GetString(p, 13, dataref.Length) = dataref), 9)
+                    While reports.TryDequeue(Nothing)
+                    End While
 
-                sim.Answer(index("laminar/B738/autopilot/mcp_hdg_dial"), 123)
-                Assert.True(Wait.Until(Function() reports.Any(Function(r) r(5) = &H44 AndAlso r(13) = &H4F)))
-                sim.Answer(index(config.XPlaneBacklightDataref), 0.5F)
-                Assert.True(Wait.Until(Function() reports.Any(Function(r) r(5) = 3 AndAlso r(7) = 0 AndAlso r(8) = 128)))
-                Await link.DisposeAsync()
-            End Using
+                    sim.Answer(index("laminar/B738/autopilot/mcp_hdg_dial"), 123)
+                    Assert.True(Wait.Until(Function() reports.Any(Function(r) r(5) = &H44 AndAlso r(13) = &H4F)))
+                    sim.Answer(index(New FlightConfig().XPlaneBacklightDataref), 0.5F)
+                    Assert.True(Wait.Until(Function() reports.Any(Function(r) r(5) = 3 AndAlso r(7) = 0 AndAlso r(8) = 128)))
+                End Sub)
         End Using
         RemoveHandler pap.OutputReport, record
     End Function

@@ -15,14 +15,26 @@ Public Class WindowTests
         TestEnv.Reset()
     End Sub
 
-    ''' <summary>Profil temporaire tenant un binding, liaison vers 127.0.0.1.</summary>
-    Private Shared Sub SaveConfig(simulator As String, port As Integer)
-        Dim cfg = FlightConfig.CreateDefault()
-        cfg.Simulator = simulator
-        cfg.Port = port
-        cfg.Telemetry = False
-        cfg.SetDeviceMapping("BF0F", 5, New ButtonBinding With {.OnPress = Cmd.Lnav, .AutoRepeat = True, .RepeatDelayMs = 400, .RepeatIntervalMs = 80})
-        cfg.Save()
+    ''' <summary>
+    ''' Ouvre la fenêtre sur un profil temporaire tenant un binding, liaison vers le socket du
+    ''' test, puis la ferme.
+    ''' </summary>
+    Private Shared Sub WithWindow(simulator As String, body As Action(Of MainWindow))
+        Using sim As New FakeSim()
+            Dim cfg = FlightConfig.CreateDefault()
+            cfg.Simulator = simulator
+            cfg.Port = sim.Port
+            cfg.Telemetry = False
+            cfg.SetDeviceMapping("BF0F", 5, New ButtonBinding With {.OnPress = Cmd.Lnav, .AutoRepeat = True, .RepeatDelayMs = 400, .RepeatIntervalMs = 80})
+            cfg.Save()
+            Dim window As New MainWindow()
+            window.Show()
+            Try
+                body(window)
+            Finally
+                window.Close()
+            End Try
+        End Using
     End Sub
 
     Private Shared Function Rows(Of T)(window As Window) As List(Of T)
@@ -36,11 +48,8 @@ Public Class WindowTests
 
     <AvaloniaFact>
     Public Sub Opens_ShowsBindingRow_AndPickerResultsAreSaved()
-        Using sim As New FakeSim()
-            SaveConfig("xplane", sim.Port)
-            Dim window As New MainWindow()
-            window.Show()
-            Try
+        WithWindow("xplane",
+            Sub(window)
                 Dim row = Rows(Of MappingRow)(window).Single()
                 Assert.Equal(("PAP3 MCP", "BF0F", 5, "Lnav", "400/80 ms"), (row.Device, row.Pid, row.Index, row.OnPress, row.Repeat))
 
@@ -51,19 +60,13 @@ Public Class WindowTests
                 window.ApplyPick("PAP3 MCP", "BF0F", 5, New CommandPickerWindow.PickResult(CommandPickerWindow.PickOutcome.Unassign, Nothing))
                 Assert.Null(FlightConfig.Load().BindingFor("BF0F", 5))
                 Assert.Single(Rows(Of MappingRow)(window))
-            Finally
-                window.Close()
-            End Try
-        End Using
+            End Sub)
     End Sub
 
     <AvaloniaFact>
     Public Sub Press_ShowsInLogWithItsCommand()
-        Using sim As New FakeSim()
-            SaveConfig("xplane", sim.Port)
-            Dim window As New MainWindow()
-            window.Show()
-            Try
+        WithWindow("xplane",
+            Sub(window)
                 Dim pap = VirtualPanels.Find(Hardware.WinCtrlIds.PapMcpProductId)
                 pap.SetButton(5, True)
                 pap.SetButton(5, False)
@@ -75,19 +78,13 @@ Public Class WindowTests
                                        End Function))
                 Assert.Equal("Lnav", log.Single(Function(r) r.Index = "5" AndAlso r.Cmd <> "").Cmd)
                 Assert.Contains(log, Function(r) r.Device = "PDC L" AndAlso r.Index = "")
-            Finally
-                window.Close()
-            End Try
-        End Using
+            End Sub)
     End Sub
 
     <AvaloniaFact>
     Public Sub Import_RefusesNonConfiguration_AddMergesAndCounts()
-        Using sim As New FakeSim()
-            SaveConfig("xplane", sim.Port)
-            Dim window As New MainWindow()
-            window.Show()
-            Try
+        WithWindow("xplane",
+            Sub(window)
                 Dim notConfig = Path.Combine(TestEnv.Root, "other.json")
                 File.WriteAllText(notConfig, "{""name"": ""x""}")
                 window.ImportFrom(notConfig, False)
@@ -100,27 +97,20 @@ Public Class WindowTests
                 Assert.StartsWith("2 ", Status(window))
                 Assert.Equal(3, Rows(Of MappingRow)(window).Count)
                 Assert.Equal(Cmd.Exec, FlightConfig.Load().BindingFor("BB52", 2).OnPress)
-            Finally
-                window.Close()
-            End Try
-        End Using
+            End Sub)
     End Sub
 
     <AvaloniaFact>
     Public Sub Msfs_LinkFailureIsShown_AndButtonsStillBind()
-        SaveConfig("msfs", 500)
-        Dim window As New MainWindow()
-        window.Show()
-        Try
-            Assert.True(Wait.Until(Function()
-                                       Avalonia.Threading.Dispatcher.UIThread.RunJobs()
-                                       Return If(Status(window), "").Contains("MsfsAdapter")
-                                   End Function))
-            window.ApplyPick("PDC R", "BB52", 1, New CommandPickerWindow.PickResult(CommandPickerWindow.PickOutcome.Assign, New ButtonBinding With {.OnPress = Cmd.App}))
-            Assert.Equal(Cmd.App, FlightConfig.Load().BindingFor("BB52", 1).OnPress)
-        Finally
-            window.Close()
-        End Try
+        WithWindow("msfs",
+            Sub(window)
+                Assert.True(Wait.Until(Function()
+                                           Avalonia.Threading.Dispatcher.UIThread.RunJobs()
+                                           Return If(Status(window), "").Contains("MsfsAdapter")
+                                       End Function))
+                window.ApplyPick("PDC R", "BB52", 1, New CommandPickerWindow.PickResult(CommandPickerWindow.PickOutcome.Assign, New ButtonBinding With {.OnPress = Cmd.App}))
+                Assert.Equal(Cmd.App, FlightConfig.Load().BindingFor("BB52", 1).OnPress)
+            End Sub)
     End Sub
 
     <Fact>

@@ -131,11 +131,8 @@ Namespace ConfigAvalonia
         End Function
 
         Private Function BuildSimulatorTab() As Control
-            SimBox.SelectedItem = If(String.Equals(_config.Simulator, "msfs", StringComparison.OrdinalIgnoreCase), "msfs", "xplane")
-            HostBox.Text = _config.Host
-            PortBox.Value = _config.Port
-            ProfileText.Text = Lang.L("Profil : ", "Profile: ") & SimDetector.ProfileName(SimBox.SelectedItem)
             AddHandler SimBox.SelectionChanged, Sub() ProfileText.Text = Lang.L("Profil : ", "Profile: ") & SimDetector.ProfileName(SimBox.SelectedItem)
+            ShowSimulatorSettings()
 
             Dim saveBtn As New Button() With {.Content = Lang.L("Enregistrer", "Save")}
             AddHandler saveBtn.Click, AddressOf OnSaveSimulator
@@ -154,6 +151,13 @@ Namespace ConfigAvalonia
             root.Children.Add(TestResult)
             Return root
         End Function
+
+        ''' <summary>Affiche le simulateur, l'hôte et le port de la configuration.</summary>
+        Private Sub ShowSimulatorSettings()
+            SimBox.SelectedItem = If(String.Equals(_config.Simulator, "msfs", StringComparison.OrdinalIgnoreCase), "msfs", "xplane")
+            HostBox.Text = _config.Host
+            PortBox.Value = _config.Port
+        End Sub
 
         Private Shared Function Row(ParamArray controls As Control()) As StackPanel
             Dim p As New StackPanel() With {.Orientation = Orientation.Horizontal, .Spacing = 8}
@@ -278,9 +282,7 @@ Namespace ConfigAvalonia
                     ShowStatus(Lang.L($"{count} binding(s) ajouté(s).", $"{count} binding(s) added."), True)
                 Else
                     _config.ReplaceWith(other)
-                    SimBox.SelectedItem = If(String.Equals(_config.Simulator, "msfs", StringComparison.OrdinalIgnoreCase), "msfs", "xplane")
-                    HostBox.Text = _config.Host
-                    PortBox.Value = _config.Port
+                    ShowSimulatorSettings()
                     ShowStatus(Lang.L($"Configuration importée : {path}", $"Configuration imported: {path}"), True)
                 End If
                 _config.Save()

@@ -56,7 +56,8 @@ Namespace SimAdapters
 
         Private Function Payload(cmd As Cmd) As String
             Dim p As String = Nothing
-            Return If(_catalog.TryGetValue(cmd, p), p, Nothing)
+            _catalog.TryGetValue(cmd, p)
+            Return p
         End Function
 
         Private Async Sub OnButtonChanged(panel As GenericPanel, index As Integer, pressed As Boolean)
