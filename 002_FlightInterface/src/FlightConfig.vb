@@ -211,6 +211,7 @@ Public Class FlightConfig
         PmdgMcpOffset = other.PmdgMcpOffset
         XPlaneBacklightDataref = other.XPlaneBacklightDataref
         XPlaneBacklightDatarefFo = other.XPlaneBacklightDatarefFo
+        Telemetry = other.Telemetry
         MappingsRaw = other.MappingsRaw
         DeviceNames = New Dictionary(Of String, String)(other.DeviceNames)
         ' Each binding is cloned, so later edits here do not reach "other". Labels are copied into

@@ -67,14 +67,23 @@ Namespace Config
             If _adapter IsNot Nothing AndAlso
                _simKey.Equals(simulator, StringComparison.OrdinalIgnoreCase) AndAlso
                _host = host AndAlso _port = port Then Return
-            ' The old adapter is disposed before connecting. If ConnectAsync throws, _adapter
-            ' stays Nothing and the next test connects again.
+            ' The old adapter is disposed before connecting. If ConnectAsync throws, the new
+            ' adapter is disposed too, _adapter stays Nothing and the next test connects again.
             Await DisposeAdapterAsync()
             ' Any simulator other than "msfs", in any case, gets the X-Plane adapter.
             Dim a As ISimAdapter = If(Not simulator.Equals("msfs", StringComparison.OrdinalIgnoreCase),
                 CType(New XPlaneAdapter(), ISimAdapter),
                 New MsfsAdapter())
-            Await a.ConnectAsync(host, port, CancellationToken.None)
+            Dim failure As Exception = Nothing
+            Try
+                Await a.ConnectAsync(host, port, CancellationToken.None)
+            Catch ex As Exception
+                failure = ex
+            End Try
+            If failure IsNot Nothing Then
+                Await a.DisposeAsync()
+                Runtime.ExceptionServices.ExceptionDispatchInfo.Throw(failure)
+            End If
             _adapter = a
             _simKey = simulator
             _host = host

@@ -88,14 +88,14 @@ Namespace Hardware
         ''' </summary>
         ''' <param name="level">Intensity level (0-255).</param>
         Public Sub SetLevel(level As Byte)
-            ' The lock covers only the compare-and-store. The sends run outside it, after another
-            ' thread may already have stored a newer level.
+            ' The lock covers the compare-and-store and the sends, so the devices receive the
+            ' levels in the order in which _last stores them.
             SyncLock _sync
                 ' _last starts at -1, which no Byte can equal, so the first call always sends.
                 If level = _last Then Return
                 _last = level
+                ForEachModule(Sub(m) Send(m.Hid, m.Pid, 0, level))
             End SyncLock
-            ForEachModule(Sub(m) Send(m.Hid, m.Pid, 0, level))
         End Sub
 
         ''' <summary>Computes the backlight level from an intensity ratio.</summary>
