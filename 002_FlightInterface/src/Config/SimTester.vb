@@ -81,7 +81,8 @@ Namespace Config
                 failure = ex
             End Try
             If failure IsNot Nothing Then
-                Await a.DisposeAsync()
+                _adapter = a
+                Await DisposeAdapterAsync()
                 Runtime.ExceptionServices.ExceptionDispatchInfo.Throw(failure)
             End If
             _adapter = a
