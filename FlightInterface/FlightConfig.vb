@@ -13,8 +13,8 @@ Public Class FlightConfig
     Public Const FileName As String = "flightconfig.json"
 
     Public Property Simulator As String = "msfs"
-    Public Property Host As String = "127.0.0.1"
-    Public Property Port As Integer = 49000
+    Public Property Host As String = HardwareDefaults.Host
+    Public Property Port As Integer = HardwareDefaults.Port
     Public Property PmdgMcpOffset As String = ""
     Public Property XPlaneBacklightDataref As String = "sim/cockpit2/switches/panel_brightness_ratio[0]"
 
@@ -342,9 +342,9 @@ Public Class FlightConfig
     Public Shared Function CreateDefault() As FlightConfig
         ' Premier usage : X-Plane en local, avec les libellés des devices connus.
         Dim cfg As New FlightConfig With {
-            .Simulator = "xplane",
-            .Host = "127.0.0.1",
-            .Port = 49000
+            .Simulator = HardwareDefaults.Simulator,
+            .Host = HardwareDefaults.Host,
+            .Port = HardwareDefaults.Port
         }
         For Each kv In HardwareDefaults.DeviceNames
             cfg.DeviceNames(kv.Key) = kv.Value

@@ -226,7 +226,7 @@ Namespace ConfigAvalonia
         Private Async Sub OnSaveSimulator(sender As Object, e As Interactivity.RoutedEventArgs)
             _config.Simulator = CStr(SimBox.SelectedItem)
             _config.Host = If(HostBox.Text, "").Trim()
-            _config.Port = CInt(If(PortBox.Value, 49000D))
+            _config.Port = CInt(If(PortBox.Value, HardwareDefaults.Port))
             _config.Save()
             Await RestartLinkAsync()
         End Sub
@@ -234,7 +234,7 @@ Namespace ConfigAvalonia
         Private Async Sub OnTestClick(sender As Object, e As Interactivity.RoutedEventArgs)
             TestResult.Foreground = Brushes.SlateBlue
             TestResult.Text = Lang.L("Envoi…", "Sending…")
-            Dim r = Await _tester.TestAsync(CStr(SimBox.SelectedItem), If(HostBox.Text, "").Trim(), CInt(If(PortBox.Value, 49000D)), CType(CmdBox.SelectedItem, Cmd))
+            Dim r = Await _tester.TestAsync(CStr(SimBox.SelectedItem), If(HostBox.Text, "").Trim(), CInt(If(PortBox.Value, HardwareDefaults.Port)), CType(CmdBox.SelectedItem, Cmd))
             TestResult.Foreground = If(r.Ok, Brushes.SeaGreen, Brushes.Firebrick)
             TestResult.Text = r.Message
         End Sub

@@ -22,10 +22,10 @@ Namespace Hardware
         Public Const LedChannel As Byte = &H2
 
         ''' <summary>Default targeted modules: the captain-side modules.</summary>
-        Public Shared ReadOnly CaptainPids As Integer() = {48911, 47969, 47953, 47925, 47926, 47927, 47928}
+        Public Shared ReadOnly CaptainPids As Integer() = {WinCtrlIds.PapMcpProductId, WinCtrlIds.PdcLeftProductId, 47953, WinCtrlIds.Pfp3NCptProductId, 47926, 47927, 47928}
 
         ''' <summary>First officer modules.</summary>
-        Public Shared ReadOnly FoPids As Integer() = {47970, 47954, 47933, 47934, 47935, 47936}
+        Public Shared ReadOnly FoPids As Integer() = {47970, WinCtrlIds.PdcRightProductId, 47933, 47934, 47935, 47936}
 
         ''' <summary>PIDs of the targeted modules.</summary>
         Private ReadOnly _pids As Integer()
@@ -74,8 +74,8 @@ Namespace Hardware
             ' Displays and LEDs are set to full (255) on every module before the backlight level
             ' is sent.
             ForEachModule(Sub(m)
-                              Send(m.Hid, m.Pid, 1, 255)
-                              Send(m.Hid, m.Pid, 2, 255)
+                              Send(m.Hid, m.Pid, DisplayChannel, 255)
+                              Send(m.Hid, m.Pid, LedChannel, 255)
                           End Sub)
             ' If _last already holds 0, for instance after a second Start without TurnOff, this
             ' call sends nothing.
@@ -94,7 +94,7 @@ Namespace Hardware
                 ' _last starts at -1, which no Byte can equal, so the first call always sends.
                 If level = _last Then Return
                 _last = level
-                ForEachModule(Sub(m) Send(m.Hid, m.Pid, 0, level))
+                ForEachModule(Sub(m) Send(m.Hid, m.Pid, BacklightChannel, level))
             End SyncLock
         End Sub
 
@@ -109,9 +109,9 @@ Namespace Hardware
         ''' <summary>Turns off every channel of every module.</summary>
         Public Sub TurnOff()
             ForEachModule(Sub(m)
-                              Send(m.Hid, m.Pid, 0, 0)
-                              Send(m.Hid, m.Pid, 1, 0)
-                              Send(m.Hid, m.Pid, 2, 0)
+                              Send(m.Hid, m.Pid, BacklightChannel, 0)
+                              Send(m.Hid, m.Pid, DisplayChannel, 0)
+                              Send(m.Hid, m.Pid, LedChannel, 0)
                           End Sub)
             SyncLock _sync
                 ' Resetting to -1 makes the next SetLevel send even if it repeats the level used
@@ -159,13 +159,13 @@ Namespace Hardware
             ' Several PIDs share one destination pair. A PID that matches no case falls back to
             ' its own low byte, then its high byte.
             Select Case pid
-                Case &HBF0F                           ' PAP3 MCP
+                Case WinCtrlIds.PapMcpProductId
                     Return (&HF, &HBF)
-                Case &HBB61, &HBB62                   ' PDC L
+                Case WinCtrlIds.PdcLeftProductId, &HBB62
                     Return (&H60, &HBB)
-                Case &HBB51, &HBB52                   ' PDC R
+                Case &HBB51, WinCtrlIds.PdcRightProductId
                     Return (&H50, &HBB)
-                Case &HBB35, &HBB39, &HBB3D
+                Case WinCtrlIds.Pfp3NCptProductId, &HBB39, &HBB3D
                     Return (&H31, &HBB)
                 Case &HBB36, &HBB3A, &HBB3E
                     Return (&H32, &HBB)
