@@ -15,7 +15,7 @@ Namespace Hardware
         Public SpdMach As Boolean
         Public MachDigits As Byte
         Public DigitA As Boolean
-        Public DigitB As Boolean
+        Public Digit8 As Boolean
         Public DisplayEnabled As Boolean
         Public DisplayTest As Boolean
         Public ShowDashesWhenInactive As Boolean

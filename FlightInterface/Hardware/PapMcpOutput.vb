@@ -44,7 +44,7 @@ Namespace Hardware
             digits.AddRange(Window(spd, 4, data.SpeedVisible, data))
             digits.AddRange(Window(data.Heading.ToString("D3"), 3, data.HeadingVisible, data))
             digits.AddRange(Window(data.Altitude.ToString(CultureInfo.InvariantCulture), 5, data.AltitudeVisible, data))
-            digits.Add(If(data.DigitA, SegA, CByte(0)) Or If(data.DigitB, SegDigits(8), CByte(0)))
+            digits.Add(If(data.DigitA, SegA, CByte(0)) Or If(data.Digit8, SegDigits(8), CByte(0)))
             Dim vs = CInt(data.VerticalSpeed)
             digits.AddRange(Window(If(vs < 0, "-", "") & Math.Abs(vs).ToString(CultureInfo.InvariantCulture), 5, data.VerticalSpeedVisible, data))
             digits.AddRange(Window(data.CrsCapt.ToString("D3"), 3, data.ShowCourse, data))

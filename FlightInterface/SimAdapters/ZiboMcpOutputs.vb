@@ -1,7 +1,7 @@
 Imports FlightInterface.Hardware
 
 ''' <summary>
-''' Pont temps réel : datarefs du MCP Zibo -> sortie Arduino (afficheurs 7 segments + LED).
+''' Pont temps réel : datarefs du MCP Zibo -> PAP3 MCP (afficheurs 7 segments + LED).
 '''
 ''' Chaque dataref est abonné auprès de <see cref="XPlaneAdapter"/> ; la valeur reçue est
 ''' routée vers son handler par l'index d'abonnement.
@@ -19,7 +19,7 @@ Namespace SimAdapters
         ''' <summary>
         ''' A nonzero value sets SpdMach.
         ''' </summary>
-        Private Const DrSpeedArmed As String = "sim/cockpit/autopilot/airspeed_is_mach"
+        Private Const DrSpeedIsMach As String = "sim/cockpit/autopilot/airspeed_is_mach"
         Private Const DrMcpHdg As String = "laminar/B738/autopilot/mcp_hdg_dial"
         Private Const DrMcpAlt As String = "laminar/B738/autopilot/mcp_alt_dial"
 
@@ -80,84 +80,84 @@ Namespace SimAdapters
             ' Backlight datarefs are optional. A blank name means that backlight is not driven
             ' from the sim.
             If Not String.IsNullOrWhiteSpace(_backlightDataref) Then
-                [Sub](_backlightDataref,
+                Subscribe(_backlightDataref,
                     Sub(v) _backlight.SetRatio(v))
             End If
             If Not String.IsNullOrWhiteSpace(_foBacklightDataref) Then
-                [Sub](_foBacklightDataref,
+                Subscribe(_foBacklightDataref,
                     Sub(v) _foBacklight.SetRatio(v))
             End If
 
             ' Vitesse (IAS/Mach).
-            [Sub](DrMcpSpeed, Sub(v)
+            Subscribe(DrMcpSpeed, Sub(v)
                                   _display.Speed = v
                                   Refresh()
                               End Sub)
-            [Sub](DrSpeedArmed, Sub(v)
+            Subscribe(DrSpeedIsMach, Sub(v)
                                     _display.SpdMach = v <> 0
                                     Refresh()
                                 End Sub)
             ' Cap / Altitude.
-            [Sub](DrMcpHdg, Sub(v)
+            Subscribe(DrMcpHdg, Sub(v)
                                 _display.Heading = CInt(v)
                                 Refresh()
                             End Sub)
-            [Sub](DrMcpAlt, Sub(v)
+            Subscribe(DrMcpAlt, Sub(v)
                                 _display.Altitude = CInt(v)
                                 Refresh()
                             End Sub)
             ' Vario : valeur + affichage.
-            [Sub]("sim/cockpit2/autopilot/vvi_dial_fpm",
+            Subscribe("sim/cockpit2/autopilot/vvi_dial_fpm",
                 Sub(v)
                     _display.VerticalSpeed = v
                     Refresh()
                 End Sub)
-            [Sub]("laminar/B738/autopilot/vvi_dial_show",
+            Subscribe("laminar/B738/autopilot/vvi_dial_show",
                 Sub(v)
                     _display.VerticalSpeedVisible = v <> 0
                     Refresh()
                 End Sub)
             ' SPD : affichage.
-            [Sub]("laminar/B738/autopilot/show_ias",
+            Subscribe("laminar/B738/autopilot/show_ias",
                 Sub(v)
                     _display.SpeedVisible = v <> 0
                     Refresh()
                 End Sub)
             ' Course Capt / FO.
-            [Sub]("laminar/B738/autopilot/course_pilot",
+            Subscribe("laminar/B738/autopilot/course_pilot",
                 Sub(v)
                     _display.CrsCapt = CInt(v)
                     Refresh()
                 End Sub)
-            [Sub]("laminar/B738/autopilot/course_copilot",
+            Subscribe("laminar/B738/autopilot/course_copilot",
                 Sub(v)
                     _display.CrsFo = CInt(v)
                     Refresh()
                 End Sub)
 
             ' Digits A / 8.
-            [Sub]("laminar/B738/mcp/digit_A", Sub(v)
+            Subscribe("laminar/B738/mcp/digit_A", Sub(v)
                                                   _display.DigitA = v <> 0
                                                   Refresh()
                                               End Sub)
-            [Sub]("laminar/B738/mcp/digit_8", Sub(v)
-                                                  _display.DigitB = v <> 0
+            Subscribe("laminar/B738/mcp/digit_8", Sub(v)
+                                                  _display.Digit8 = v <> 0
                                                   Refresh()
                                               End Sub)
 
             ' Puissance des afficheurs.
-            [Sub]("sim/cockpit/electrical/avionics_on",
+            Subscribe("sim/cockpit/electrical/avionics_on",
                 Sub(v)
                     _avionicsOn = v <> 0
                     RecomputePower()
                 End Sub)
-            [Sub]("laminar/B738/dspl_light_test",
+            Subscribe("laminar/B738/dspl_light_test",
                 Sub(v)
                     _displayTestMode = v
                     RecomputePower()
                 End Sub)
 
-            ' LED (index Arduino 3..19).
+            ' LED (ids 3..19 du PAP3).
             SubLed("laminar/B738/autopilot/n1_status1", 3)
             SubLed("laminar/B738/autopilot/speed_status1", 4)
             SubLed("laminar/B738/autopilot/vnav_status1", 5)
@@ -177,11 +177,11 @@ Namespace SimAdapters
             SubLed("laminar/B738/autopilot/master_fo_status", 19)
 
             ' Solénoïde A/T.
-            [Sub]("laminar/B738/autopilot/autothrottle_arm_pos",
+            Subscribe("laminar/B738/autopilot/autothrottle_arm_pos",
                 Sub(v) _out.SetAtSolenoid(v <> 0))
         End Sub
 
-        Private Sub [Sub](dataref As String, apply As Action(Of Single))
+        Private Sub Subscribe(dataref As String, apply As Action(Of Single))
             ' The index returned here is the routing key that OnDatarefChanged looks up.
             Dim idx = _xp.Subscribe(dataref, 5)
             _handlers(idx) = apply

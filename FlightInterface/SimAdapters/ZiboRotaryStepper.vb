@@ -70,10 +70,10 @@ Namespace SimAdapters
                 ' Example: current 1 and target 4 gives 3 UP pulses, while target 0 gives 1 DN
                 ' pulse. When the target equals current, nothing is sent.
                 Dim delta = g.idx - g.sel.Current
-                Dim dat = If(delta >= 0, g.sel.StepUp, g.sel.StepDn)
+                Dim stepCommand = If(delta >= 0, g.sel.StepUp, g.sel.StepDn)
                 Dim steps = Math.Abs(delta)
                 For k = 0 To steps - 1
-                    Await send(dat)
+                    Await send(stepCommand)
                 Next
                 pulses = steps
             End If
