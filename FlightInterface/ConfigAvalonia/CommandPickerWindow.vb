@@ -5,7 +5,6 @@ Imports Avalonia.Controls.Primitives
 Imports Avalonia.Layout
 Imports Avalonia.Media
 Imports Avalonia.Threading
-Imports FlightInterface.ConfigAvalonia
 Imports FlightInterface.SimAdapters
 
 Namespace ConfigAvalonia
@@ -97,7 +96,7 @@ Namespace ConfigAvalonia
         Private ReadOnly OkBtn As Button
 
         ''' <param name="deviceName">Libellé court du périphérique (affiché dans l'en-tête).</param>
-        ''' <param name="deviceKey">Clé technique du périphérique (SerialOrPath ou InstancePath).</param>
+        ''' <param name="deviceKey">Clé technique du périphérique (son PID en hexadécimal, ex. BF0F).</param>
         ''' <param name="index">Numéro de l'entrée (bouton, rotary, switch).</param>
         ''' <param name="current">
         ''' Binding existant (les deux slots peuvent être déjà renseignés). Peut contenir
@@ -408,10 +407,10 @@ Namespace ConfigAvalonia
             Try
                 Dim reply = Await _tester(cmd.Value)
                 ' Une réponse commençant par « Envoyé » ou « Sent » est un succès.
-                Dim Success As Boolean = reply.StartsWith("Envoyé", StringComparison.OrdinalIgnoreCase) OrElse reply.StartsWith("Sent", StringComparison.OrdinalIgnoreCase)
+                Dim success As Boolean = reply.StartsWith("Envoyé", StringComparison.OrdinalIgnoreCase) OrElse reply.StartsWith("Sent", StringComparison.OrdinalIgnoreCase)
                 ' The reply text is always shown; only its color depends on the prefix check,
                 ' green for a success prefix and red for anything else.
-                TestResult.Foreground = If(Success, Brushes.SeaGreen, Brushes.Firebrick)
+                TestResult.Foreground = If(success, Brushes.SeaGreen, Brushes.Firebrick)
                 TestResult.Text = reply
 
             Catch ex As Exception

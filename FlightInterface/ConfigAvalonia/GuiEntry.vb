@@ -1,7 +1,6 @@
 Option Strict On
 Option Explicit On
 Imports Avalonia
-Imports FlightInterface.ConfigAvalonia
 
 Namespace ConfigAvalonia
 Public Module GuiEntry

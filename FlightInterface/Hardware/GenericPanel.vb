@@ -114,11 +114,11 @@ Namespace Hardware
             ' A product with no entry gets Integer.MaxValue, so every mask bit is reported. For
             ' 0xBF0F only indexes 0–47 pass.
             _maxIndexExclusive = If(HardwareDefaults.MaxIndexExclusiveByPid.TryGetValue(_hid.ProductId.ToString("X4"), maxIndex), maxIndex, Integer.MaxValue)
-            _buttons.ButtonChanged = DirectCast([Delegate].Combine(_buttons.ButtonChanged, New Action(Of Integer, Boolean)(Sub(i As Integer, p As Boolean)
-                                                                                                                                ' This only gates events. IsSet still sees bits
-                                                                                                                                ' above the limit.
-                                                                                                                                If i < _maxIndexExclusive Then RaiseEvent ButtonChanged(i, p)
-                                                                                                                            End Sub)), Action(Of Integer, Boolean))
+            _buttons.ButtonChanged = Sub(i As Integer, p As Boolean)
+                                         ' This only gates events. IsSet still sees bits
+                                         ' above the limit.
+                                         If i < _maxIndexExclusive Then RaiseEvent ButtonChanged(i, p)
+                                     End Sub
             AddHandler _hid.OnReportReceived, AddressOf DecodeReport
         End Sub
 
