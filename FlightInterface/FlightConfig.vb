@@ -231,8 +231,7 @@ Public Class FlightConfig
         ' DeviceMappings is not serialized, so the typed table is flattened first. Otherwise edits
         ' made since loading would be lost.
         DeviceMappingsRaw = FlattenTyped(DeviceMappings)
-        Dim json = JsonSerializer.Serialize(Me, JsonOpts)
-        IO.File.WriteAllText(path, json)
+        IO.File.WriteAllText(path, JsonSerializer.Serialize(Me, JsonOpts))
     End Sub
 
     Private Shared Function ConvertRaw(raw As Dictionary(Of String, Dictionary(Of String, Object))) As Dictionary(Of String, Dictionary(Of Integer, ButtonBinding))

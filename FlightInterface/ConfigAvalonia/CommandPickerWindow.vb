@@ -375,8 +375,8 @@ Namespace ConfigAvalonia
             ' A cleared box yields Nothing, so the delay falls back to 500 ms and the interval
             ' below to 100 ms; values are clamped again (delay 0–5000, interval 10–5000) before
             ' converting to Integer.
-            _binding.RepeatDelayMs = Convert.ToInt32(Math.Clamp(If(RepeatDelayBox.Value, CDec(500)), 0D, 5000D))
-            _binding.RepeatIntervalMs = Convert.ToInt32(Math.Clamp(If(RepeatIntervalBox.Value, CDec(100)), 10D, 5000D))
+            _binding.RepeatDelayMs = Convert.ToInt32(Math.Clamp(If(RepeatDelayBox.Value, 500D), 0D, 5000D))
+            _binding.RepeatIntervalMs = Convert.ToInt32(Math.Clamp(If(RepeatIntervalBox.Value, 100D), 10D, 5000D))
             ' A binding with both slots empty is reported as Unassign rather than Assign, so Save
             ' after clearing both slots removes the assignment.
             If _binding.IsEmpty Then

@@ -58,7 +58,7 @@ Namespace Hardware
                 If value = previous Then Continue For
                 ' Example: previous &H05 and new &H06 give changed &H03, so bit 0 is reported
                 ' released and bit 1 pressed.
-                Dim changed = CByte(value Xor previous)
+                Dim changed = value Xor previous
                 ' Each set bit of 'changed' is a button that changed state in this byte;
                 ' its new state is the corresponding bit of 'value'.
                 For b = 0 To 7

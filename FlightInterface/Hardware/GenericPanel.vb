@@ -133,13 +133,12 @@ Namespace Hardware
                 Exit Sub
             End If
 
-            Dim offset = MaskOffsetWithId
-            Dim available = report.Length - offset
+            Dim available = report.Length - MaskOffsetWithId
             ' A short report updates only the bytes present. For example, an 8-byte report gives 7
             ' mask bytes, and bytes 7–11 keep their previous state.
             Dim len = Math.Min(MaskLength, available)
             If len <= 0 Then Exit Sub
-            _buttons.Update(report, offset, len)
+            _buttons.Update(report, MaskOffsetWithId, len)
         End Sub
 
         Public Sub ResetState()

@@ -43,7 +43,7 @@ Namespace SimAdapters
 
             ' Reports the link as down instead of throwing, so a liveness poll gets False here
             ' every time.
-            Return Task.FromResult(Of Boolean)(False)
+            Return Task.FromResult(False)
         End Function
 
         Public Function SendCommandAsync(command As String) As Task Implements ISimAdapter.SendCommandAsync

@@ -24,8 +24,7 @@ Namespace SimAdapters
                 Dim foundX = all.Any(Function(p)
                                          ' A process that has exited can throw here; its empty
                                          ' name never matches.
-                                         Dim nm = SafeName(p)
-                                         Return nm.StartsWith("X-Plane", StringComparison.OrdinalIgnoreCase)
+                                         Return SafeName(p).StartsWith("X-Plane", StringComparison.OrdinalIgnoreCase)
                                      End Function)
                 For Each p In all : p.Dispose() : Next
                 If foundX Then Return "xplane"
