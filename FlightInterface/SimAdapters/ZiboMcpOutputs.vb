@@ -90,22 +90,22 @@ Namespace SimAdapters
 
             ' Vitesse (IAS/Mach).
             Subscribe(DrMcpSpeed, Sub(v)
-                                  _display.Speed = v
-                                  Refresh()
-                              End Sub)
+                                      _display.Speed = v
+                                      Refresh()
+                                  End Sub)
             Subscribe(DrSpeedIsMach, Sub(v)
-                                    _display.SpdMach = v <> 0
-                                    Refresh()
-                                End Sub)
+                                         _display.SpdMach = v <> 0
+                                         Refresh()
+                                     End Sub)
             ' Cap / Altitude.
             Subscribe(DrMcpHdg, Sub(v)
-                                _display.Heading = CInt(v)
-                                Refresh()
-                            End Sub)
+                                    _display.Heading = CInt(v)
+                                    Refresh()
+                                End Sub)
             Subscribe(DrMcpAlt, Sub(v)
-                                _display.Altitude = CInt(v)
-                                Refresh()
-                            End Sub)
+                                    _display.Altitude = CInt(v)
+                                    Refresh()
+                                End Sub)
             ' Vario : valeur + affichage.
             Subscribe("sim/cockpit2/autopilot/vvi_dial_fpm",
                 Sub(v)
@@ -137,13 +137,13 @@ Namespace SimAdapters
 
             ' Digits A / 8.
             Subscribe("laminar/B738/mcp/digit_A", Sub(v)
-                                                  _display.DigitA = v <> 0
-                                                  Refresh()
-                                              End Sub)
+                                                      _display.DigitA = v <> 0
+                                                      Refresh()
+                                                  End Sub)
             Subscribe("laminar/B738/mcp/digit_8", Sub(v)
-                                                  _display.Digit8 = v <> 0
-                                                  Refresh()
-                                              End Sub)
+                                                      _display.Digit8 = v <> 0
+                                                      Refresh()
+                                                  End Sub)
 
             ' Puissance des afficheurs.
             Subscribe("sim/cockpit/electrical/avionics_on",
